@@ -17,9 +17,10 @@ Module Misc
         Try
             ' A missing key leaves fsf as Nothing, and the resulting exception is caught below. So
             ' any failure, including a missing key or a value that won't convert, returns False.
-            Dim fsf As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\EllaNo\FSForce")
-            ' See if we have "1"
-            Return (1 = fsf.GetValue("DevEnv"))
+            Using fsf As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\EllaNo\FSForce")
+                ' See if we have "1"
+                Return (1 = fsf.GetValue("DevEnv"))
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -107,7 +108,9 @@ Module Misc
     Public Function CreateProcess(ByVal lpApplicationName As String, ByVal lpCommandLine As String, ByVal lpProcessAttributes As IntPtr, ByVal lpThreadAttributes As IntPtr, ByVal bInheritHandles As Boolean, ByVal dwCreationFlags As UInt32, ByVal lpEnvironment As IntPtr, ByVal lpCurrentDirectory As String, ByRef lpStartupInfo As pmah.Misc.STARTUPINFO, ByRef lpProcessInformation As pmah.Misc.PROCESS_INFORMATION) As Integer
     End Function
 
-    Public Declare Function GetLastError Lib "kernel32" () As Long
+    Public Function GetLastError() As Integer
+        Return GetLastWin32Error()
+    End Function
 
     Public Declare Function FindWindow Lib "user32.dll" Alias "FindWindowA" (ByVal lpClassName As IntPtr, ByVal lpWindowName As String) As Integer
 

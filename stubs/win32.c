@@ -2,6 +2,7 @@
    libkernel32.so. A window is a file, named by its title, in the folder STUB_WINDOWS names;
    messages sent to it are appended to it as lines. */
 #define _GNU_SOURCE
+#include <errno.h>
 #include <spawn.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -14,7 +15,6 @@ typedef struct { intptr_t hProcess, hThread; int dwProcessId, dwThreadId; } PROC
 /* A window's handle is its index here plus one. */
 static char **windows;
 static int window_count;
-static long last_error;
 
 int FindWindowA(void *, const char *title)
 {
@@ -68,12 +68,7 @@ unsigned GetTickCount(void)
     return now.tv_sec * 1000 + now.tv_nsec / 1000000;
 }
 
-long GetLastError(void)
-{
-    return last_error;
-}
-
-/* Errors are errno values: a program that is not found gives 2, as on Windows. */
+/* Errors are left in errno, which Mono keeps: a program that is not found gives 2, as on Windows. */
 int CreateProcess(const char *application, const char *command_line, void *, void *, int, unsigned,
                   void *, const char *current_directory, void *, PROCESS_INFORMATION *process_information)
 {
@@ -97,10 +92,10 @@ int CreateProcess(const char *application, const char *command_line, void *, voi
     posix_spawn_file_actions_init(&actions);
     if (current_directory)
         posix_spawn_file_actions_addchdir_np(&actions, current_directory);
-    last_error = posix_spawnp(&pid, application ? application : argv[0] ? argv[0] : "", &actions, NULL, argv, environ);
+    errno = posix_spawnp(&pid, application ? application : argv[0] ? argv[0] : "", &actions, NULL, argv, environ);
     posix_spawn_file_actions_destroy(&actions);
     free(line);
-    if (last_error)
+    if (errno)
         return 0;
     process_information->hProcess = process_information->dwProcessId = pid;
     return 1;
