@@ -37,37 +37,37 @@ Module Misc
     ''' </summary>
     Public Const WM_COPYDATA = 74
     Public Sub SendMessageEx(ByVal hwnd As Integer, ByVal dwData As IntPtr, ByVal msg As String)
-        Dim XX As COPYDATASTRUCT
-        XX = New COPYDATASTRUCT
-        XX.dwData = dwData
+        Dim cds As COPYDATASTRUCT
+        cds = New COPYDATASTRUCT
+        cds.dwData = dwData
         ' The extra byte covers the terminating zero that StringToHGlobalAnsi appends.
-        XX.cbData = msg.Length + 1
-        XX.lpData = StringToHGlobalAnsi(msg)
-        Dim S As IntPtr = AllocHGlobal(SizeOf(XX))
-        StructureToPtr(XX, S, True)
+        cds.cbData = msg.Length + 1
+        cds.lpData = StringToHGlobalAnsi(msg)
+        Dim pCds As IntPtr = AllocHGlobal(SizeOf(cds))
+        StructureToPtr(cds, pCds, True)
         ' SendMessage returns only after the receiving window has handled WM_COPYDATA. That is why
         ' both buffers can be freed straight after it.
-        SendMessage(hwnd, WM_COPYDATA, Nothing, S)
-        FreeHGlobal(XX.lpData)
-        FreeHGlobal(S)
+        SendMessage(hwnd, WM_COPYDATA, Nothing, pCds)
+        FreeHGlobal(cds.lpData)
+        FreeHGlobal(pCds)
     End Sub
     ' NEW for 1.96
     Public Sub SendMessageEx(ByVal hwnd As Integer, ByVal dwData As IntPtr, ByVal msg() As Byte)
         ' Hack to support Unicode by copying char-for-char into a byte array
-        Dim XX As COPYDATASTRUCT
-        XX = New COPYDATASTRUCT
-        XX.dwData = dwData
+        Dim cds As COPYDATASTRUCT
+        cds = New COPYDATASTRUCT
+        cds.dwData = dwData
         ' For a 5-byte message, cbData is 6 and the zero sits at offset 5.
-        XX.cbData = msg.Length + 1
-        XX.lpData = AllocHGlobal(XX.cbData)
-        Copy(msg, 0, XX.lpData, msg.Length)
+        cds.cbData = msg.Length + 1
+        cds.lpData = AllocHGlobal(cds.cbData)
+        Copy(msg, 0, cds.lpData, msg.Length)
         ' This writes the terminating zero into the extra byte that the payload does not fill.
-        WriteByte(XX.lpData, msg.Length, 0)
-        Dim S As IntPtr = AllocHGlobal(SizeOf(XX))
-        StructureToPtr(XX, S, True)
-        SendMessage(hwnd, WM_COPYDATA, Nothing, S)
-        FreeHGlobal(XX.lpData)
-        FreeHGlobal(S)
+        WriteByte(cds.lpData, msg.Length, 0)
+        Dim pCds As IntPtr = AllocHGlobal(SizeOf(cds))
+        StructureToPtr(cds, pCds, True)
+        SendMessage(hwnd, WM_COPYDATA, Nothing, pCds)
+        FreeHGlobal(cds.lpData)
+        FreeHGlobal(pCds)
     End Sub
 
     Public Const STARTF_USESHOWWINDOW = &H1
